@@ -1,0 +1,69 @@
+Option Strict On
+Option Explicit On
+
+Partial Public Class UCActVisa
+
+    '''<summary>
+    '''CBOtherBgtDep control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents CBOtherBgtDep As Global.System.Web.UI.WebControls.CheckBox
+
+    '''<summary>
+    '''savescrollpos control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents savescrollpos As Global.System.Web.UI.HtmlControls.HtmlInputHidden
+
+    '''<summary>
+    '''DataGrid2 control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents DataGrid2 As Global.System.Web.UI.WebControls.DataGrid
+
+    '''<summary>
+    '''BtnAddRow control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents BtnAddRow As Global.System.Web.UI.WebControls.Button
+
+    '''<summary>
+    '''Btn1 control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents Btn1 As Global.System.Web.UI.WebControls.Button
+
+    '''<summary>
+    '''TBQty control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents TBQty As Global.System.Web.UI.WebControls.TextBox
+
+    '''<summary>
+    '''CBCopy control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents CBCopy As Global.System.Web.UI.WebControls.CheckBox
+
+End Class
