@@ -1,0 +1,34 @@
+Namespace Global.ToolsFun
+
+    ''' <summary>
+    ''' Connections to the database named by the connection string "ActDb" in Web.config.
+    ''' </summary>
+    Public Class MsDbFun
+
+        ''' <summary>
+        ''' A new, closed connection.
+        ''' </summary>
+        Public Shared Function NewConn() As SqlConnection
+            Return New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("ActDb").ConnectionString)
+        End Function
+
+        Public Shared Sub CloseConn(ByVal parConn As SqlConnection)
+            parConn.Close()
+            parConn.Dispose()
+        End Sub
+
+        ''' <summary>
+        ''' The first column of the first row of parSql, run on parConn in parTrans; parDefault when
+        ''' there is no row or the value is NULL.
+        ''' </summary>
+        Public Shared Function GetDbVal(ByVal parSql As String, Optional ByVal parDefault As Object = Nothing, Optional ByVal parConn As SqlConnection = Nothing, Optional ByVal parTrans As SqlTransaction = Nothing) As Object
+            Using objCmd As New SqlCommand(parSql, parConn, parTrans)
+                Dim objVal As Object = objCmd.ExecuteScalar()
+                If objVal Is Nothing OrElse IsDBNull(objVal) Then Return parDefault
+                Return objVal
+            End Using
+        End Function
+
+    End Class
+
+End Namespace
