@@ -44,7 +44,12 @@ $psql -d act -f "$here/db/data.sql"
 
 setsid nohup dotnet "$run/stub/SqlServer.dll" 1433 "Host=127.0.0.1;Port=$pgport;Username=postgres;Database=act" \
   >"$run/stub.log" 2>&1 & echo $! >"$run/stub.pid"
-setsid nohup fastcgi-mono-server4 /applications=/:"$here/src" /socket=tcp:127.0.0.1:9000 \
+# /alt serves the same application with ShowCodeStyle 1 and OverBudgetSaveFlag 1, for the tests.
+rm -rf "$run/alt" && mkdir -p "$run/alt"
+ln -s "$here/src/bin" "$here/src/Default.aspx" "$here/src/Visa.ascx" "$run/alt/"
+sed -e 's/"ShowCodeStyle" value="0"/"ShowCodeStyle" value="1"/' \
+    -e 's/"OverBudgetSaveFlag" value="0"/"OverBudgetSaveFlag" value="1"/' "$here/src/Web.config" >"$run/alt/Web.config"
+setsid nohup fastcgi-mono-server4 /applications=/:"$here/src",/alt:"$run/alt" /socket=tcp:127.0.0.1:9000 \
   >"$run/fastcgi.log" 2>&1 & echo $! >"$run/fastcgi.pid"
 
 cat >"$run/nginx.conf" <<CONF

@@ -290,9 +290,9 @@ Partial Public Class UCActVisa
             ' default budget year and month.
             If objGrid2VisaDT.Rows.Count > 0 Then
                 objGrid2VisaDT.DefaultView.Sort = " acvNo Desc "
-                ' The new acvNo is the current highest acvNo plus k. For example, with a highest
-                ' of 4 and one row added, the new row gets 5.
-                objRow("acvNo") = objGrid2VisaDT.DefaultView.Item(0).Item("acvNo") + k
+                ' The new acvNo is the current highest acvNo plus 1; the highest includes the rows
+                ' added before it. For example, with a highest of 4 and two rows added, they get 5 and 6.
+                objRow("acvNo") = objGrid2VisaDT.DefaultView.Item(0).Item("acvNo") + 1
 
                 ' A copy takes the coding fields from the row with the highest acvNo. The amount
                 ' and memo are not copied.

@@ -13,12 +13,13 @@ Public Class Browser
     Public ReadOnly Fields As New Dictionary(Of String, String)
 
     ''' <summary>
-    ''' Opens voucher parNo of 2026 (month 3, department D01, word number W and the number) with
-    ''' the further query parQuery.
+    ''' Opens voucher parNo of 2026 (month 3, word number W and the number) for department parDep,
+    ''' with the further query parQuery; parApp "/alt" is the application with ShowCodeStyle 1 and
+    ''' OverBudgetSaveFlag 1.
     ''' </summary>
-    Public Shared Function Open(ByVal parNo As Integer, Optional ByVal parQuery As String = "") As Browser
+    Public Shared Function Open(ByVal parNo As Integer, Optional ByVal parQuery As String = "", Optional ByVal parDep As String = "D01", Optional ByVal parApp As String = "") As Browser
         Dim objBrowser As New Browser
-        objBrowser.strUrl = "http://127.0.0.1:8080/Default.aspx?year=2026&month=3&no=" & parNo & "&dep=D01&word=W" & parNo.ToString("000") & parQuery
+        objBrowser.strUrl = "http://127.0.0.1:8080" & parApp & "/Default.aspx?year=2026&month=3&no=" & parNo & "&dep=" & parDep & "&word=W" & parNo.ToString("000") & parQuery
         objBrowser.Read(objBrowser.objHttp.GetAsync(objBrowser.strUrl).Result)
         Return objBrowser
     End Function

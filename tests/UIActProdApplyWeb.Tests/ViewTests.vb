@@ -20,4 +20,10 @@ Public Class ViewTests
         Assert.Equal({"D01", "總務處"}, b.Options("UCVisa$DDLBgtDep").Single())
     End Sub
 
+    <Fact>
+    Public Sub ViewShowsPlanAliasNumbersWithShowCodeStyle1()
+        Dim b As Browser = Browser.Open(1, , , "/alt")
+        Assert.Equal({"2026:P001", "A-01 行政管理"}, b.Options(Browser.Row(0, "DDLdgPlan")).Single())
+    End Sub
+
 End Class
