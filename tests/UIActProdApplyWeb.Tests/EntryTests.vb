@@ -114,12 +114,7 @@ Public Class EntryTests
 
     <Fact>
     Public Sub NextYearLineIsKeptInActVisaMore()
-        Dim b As Browser = Browser.Open(10)
-        b.Click("BtnAdd")
-        b.Click("UCVisa$BtnAddRow")
-        b.FillLine(0, "2026:P001", "2026:020301", "10")
-        b.FillLine(1, "2026:P001", "2026:020302", "20")
-        b.SetField(Browser.Row(1, "CBNextYearFlag"), "on").Click("BtnSave")
+        Dim b As Browser = SaveTwoLines(10, True)
 
         Assert.Equal({"1|10.00"}, Stored.Lines(10))
         Assert.Equal({"2|20.00"}, Stored.Lines(10, "actVisaMore"))
@@ -129,13 +124,8 @@ Public Class EntryTests
 
     <Fact>
     Public Sub EditReplacesTheStoredLines()
-        Dim b As Browser = Browser.Open(6)
-        b.Click("BtnAdd")
-        b.Click("UCVisa$BtnAddRow")
-        b.FillLine(0, "2026:P001", "2026:020301", "100")
-        b.FillLine(1, "2026:P001", "2026:020302", "200")
-        b.Click("BtnSave")
-        Assert.Equal({"1|100.00", "2|200.00"}, Stored.Lines(6))
+        Dim b As Browser = SaveTwoLines(6, False)
+        Assert.Equal({"1|10.00", "2|20.00"}, Stored.Lines(6))
 
         b.Click("BtnEdit")
         b.SetField(Browser.Row(0, "TBdgAcvMoney"), "150").SetField(Browser.Row(1, "CBdgDel"), "on").Click("UCVisa$BtnAddRow")
@@ -172,12 +162,7 @@ Public Class EntryTests
 
     <Fact>
     Public Sub DeleteRemovesEveryLine()
-        Dim b As Browser = Browser.Open(7)
-        b.Click("BtnAdd")
-        b.Click("UCVisa$BtnAddRow")
-        b.FillLine(0, "2026:P001", "2026:020301", "10")
-        b.FillLine(1, "2026:P001", "2026:020302", "20")
-        b.SetField(Browser.Row(1, "CBNextYearFlag"), "on").Click("BtnSave")
+        Dim b As Browser = SaveTwoLines(7, True)
         Assert.Equal(2, b.LineCount())
 
         b.Click("BtnDelete")
@@ -185,5 +170,19 @@ Public Class EntryTests
         Assert.Empty(Stored.Lines(7, "actVisaMore"))
         Assert.Equal(0, b.LineCount())
     End Sub
+
+    ''' <summary>
+    ''' Enters two lines in voucher parNo, 10 and 20 under plan P001, the second for next year when
+    ''' parNextYear, and saves them.
+    ''' </summary>
+    Private Shared Function SaveTwoLines(ByVal parNo As Integer, ByVal parNextYear As Boolean) As Browser
+        Dim b As Browser = Browser.Open(parNo)
+        b.Click("BtnAdd")
+        b.Click("UCVisa$BtnAddRow")
+        b.FillLine(0, "2026:P001", "2026:020301", "10")
+        b.FillLine(1, "2026:P001", "2026:020302", "20")
+        b.SetField(Browser.Row(1, "CBNextYearFlag"), If(parNextYear, "on", Nothing)).Click("BtnSave")
+        Return b
+    End Function
 
 End Class
