@@ -8,6 +8,7 @@ run=/tmp/uiactprodapply
 pgport=55432
 
 need=()
+command -v curl >/dev/null || need+=(curl)
 command -v mcs >/dev/null || need+=(mono-devel)
 command -v fastcgi-mono-server4 >/dev/null || need+=(mono-fastcgi-server4)
 command -v nginx >/dev/null || [ -x /usr/sbin/nginx ] || need+=(nginx-light)
