@@ -26,7 +26,10 @@ dotnet build "$here/stubs/SqlServer/SqlServer.vbproj" -nologo -v q -clp:ErrorsOn
 [ -f "$run/nginx.pid" ] && kill "$(cat "$run/nginx.pid")" 2>/dev/null || true
 for f in stub fastcgi; do [ -f "$run/$f.pid" ] && kill "$(cat "$run/$f.pid")" 2>/dev/null || true; done
 as=()
-[ "$(id -u)" = 0 ] && as=(runuser -u postgres --)
+if [ "$(id -u)" = 0 ]; then
+  id postgres >/dev/null 2>&1 || useradd --system postgres
+  as=(runuser -u postgres --)
+fi
 [ -f "$run/pg/postmaster.pid" ] && "${as[@]}" pg_ctl -D "$run/pg" -m fast stop || true
 sleep 1
 
