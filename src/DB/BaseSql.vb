@@ -67,8 +67,8 @@ Namespace Global.DB.BaseSql.DAT
     Public Class ActVisa
 
         ''' <summary>
-        ''' Inserts one line into parTable (actVisa, or actVisaMore for next-year lines). Positions
-        ''' 15, 17, 19, 20 and 21 store nothing more.
+        ''' Inserts one line into parTable (actVisa, or actVisaMore for next-year lines). A budget
+        ''' year or month of 0 is stored as NULL. Positions 15, 17, 19, 20 and 21 store nothing more.
         ''' </summary>
         Public Shared Function InsertData(ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parAcvNo As Integer, ByVal parBgtYear As Integer, ByVal parBgtMonth As Integer,
                                           ByVal parPlanCode As String, ByVal parOutlayYear As Integer, ByVal parOutlayCode As String, ByVal parBgtSourceCode As String,
@@ -80,7 +80,7 @@ Namespace Global.DB.BaseSql.DAT
             Dim strSql As String = "INSERT INTO " & parTable & " (acmYear, acmNo, acvNo, acvBgtYear, acvBgtMonth, acvPlanCode, acvOutlayYear, acvOutlayCode, " &
                 "acvBgtSourceCode, acvAccKind, acvBizCode, acvPrePayFlag, acvMoney, acvMemo, inspect, acvNextYearFlag, acvBgtDepCode, acvPlanCateCode, acvCostKind, acvBgtSourCnt) " &
                 "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, @p14, @p15, @p16, @p17, @p18, @p19)"
-            Return DbRun.Exec(strSql, parCmd, parConn, parTrans, parAcmYear, parAcmNo, parAcvNo, parBgtYear, parBgtMonth, parPlanCode, parOutlayYear, parOutlayCode,
+            Return DbRun.Exec(strSql, parCmd, parConn, parTrans, parAcmYear, parAcmNo, parAcvNo, IIf(parBgtYear = 0, DBNull.Value, parBgtYear), IIf(parBgtMonth = 0, DBNull.Value, parBgtMonth), parPlanCode, parOutlayYear, parOutlayCode,
                               parBgtSourceCode, parAccKind, parBizCode, parPrePayFlag, parMoney, parMemo, parInspect, parNextYearFlag, parBgtDepCode, parPlanCateCode, parCostKind, parBgtSourCnt)
         End Function
 

@@ -38,4 +38,20 @@ Public Class ParentCallTests
         Assert.Equal("D03", b.Fields("UCVisa$DDLBgtDep"))
     End Sub
 
+    <Fact>
+    Public Sub BudgetYearAndMonthOfTheMarkDateAreStoredAsNull()
+        Dim b As Browser = Browser.Open(12, "&mark=2026/3")
+        b.Click("BtnAdd")
+        b.Click("UCVisa$BtnAddRow")
+        b.FillLine(0, "2026:P001", "2026:020301", "5")
+        b.FillLine(1, "2026:P001", "2026:020302", "5")
+        b.SetField(Browser.Row(1, "TBdgAcvBgtMonth"), "4").Click("BtnSave")
+
+        Assert.Equal({"1||", "2||4"}, Stored.Rows("SELECT acvNo, acvBgtYear, acvBgtMonth FROM actVisa WHERE acmYear = 2026 AND acmNo = 12 ORDER BY acvNo"))
+        Assert.Contains("value=""2026""", b.Tag(Browser.Row(0, "TBdgAcvBgtYear")))
+        Assert.Contains("value=""3""", b.Tag(Browser.Row(0, "TBdgAcvBgtMonth")))
+        Assert.Contains("value=""4""", b.Tag(Browser.Row(1, "TBdgAcvBgtMonth")))
+        b.Click("BtnDelete")
+    End Sub
+
 End Class
