@@ -999,7 +999,7 @@ Partial Public Class UCActVisa
 
                         ' The count box is read only for source "30". An empty box, or any other
                         ' source, saves 0.
-                        If objRow("acvBgtSourceCode") = "30" Then
+                        If objRow("acvBgtSourceCode") & "" = "30" Then
                             If MyWebTools.ObjCtrlTool.GetCtrlVal(.Items.Item(i), "TBAcvBgtSourCnt").ToString() = "" Then
                                 objRow("acvBgtSourCnt") = 0
                             Else
@@ -1289,10 +1289,10 @@ Partial Public Class UCActVisa
                     Dim strSql As String = " Select Max(acvNo) From  actMain M " & vbCrLf & _
                              "       Join actVisa V  On M.acmYear=V.acmYear And M.acmNo=V.acmNo  Where M.acmYear=" & intCtrlDefYear & "  And IsNull(IsNull(acmTopWordNum, acmSourWordNum), acmWordNum)  ='" & Replace(strWordNum, "'", "''") & "'"
 
-                    ' This path reads parTrans.Connection, so it needs the caller's transaction.
+                    ' Without a caller's transaction, GetDbVal reads on a connection of its own.
                     ' Single quotes in strWordNum are doubled so the value stays inside the SQL
                     ' literal.
-                    Dim intAcvNoMax As Integer = ToolsFun.MsDbFun.GetDbVal(strSql, , parTrans.Connection, parTrans)
+                    Dim intAcvNoMax As Integer = ToolsFun.MsDbFun.GetDbVal(strSql, , If(parTrans Is Nothing, Nothing, parTrans.Connection), parTrans)
 
                     For i As Integer = 0 To objGrid2VisaDT.Rows.Count - 1
                         ' This renumbers every line so acvNo continues after the highest acvNo
@@ -1521,7 +1521,7 @@ Partial Public Class UCActVisa
                         Dim strBgtSourceCode As String = ""
                         Dim strAccKindCode As String = ""
                         Dim strDepCode As String
-                        Dim int_acmYear As Integer
+                        Dim int_acmYear As Integer = 0
 
                         Try
                             objDDL = CType(DataGrid2.Items(i).FindControl("DDLdgOul"), DropDownList)
@@ -1763,9 +1763,9 @@ Partial Public Class UCActVisa
         objCmd.Transaction = dbTrans
 
         Try
-            DB.BaseSql.DAT.BaseAct.DeleteActVisaData(intCtrlDefYear, intCtrlAcmNo, , , parTrans)
+            DB.BaseSql.DAT.BaseAct.DeleteActVisaData(intCtrlDefYear, intCtrlAcmNo, , , dbTrans)
 
-            DB.BaseSql.DAT.ActVisa.DeleteData(intCtrlDefYear, intCtrlAcmNo, , "actVisaMore", , , parTrans)
+            DB.BaseSql.DAT.ActVisa.DeleteData(intCtrlDefYear, intCtrlAcmNo, , "actVisaMore", , , dbTrans)
 
             If parTrans Is Nothing Then dbTrans.Commit()
 
@@ -1813,10 +1813,10 @@ Partial Public Class UCActVisa
         objCmd.Connection = dbConn
         objCmd.Transaction = dbTrans
         Try
-            ' With a caller's transaction, both steps run in it, and a failure in either rethrows
-            ' to the caller.
-            Call UpdateDeleteData(parTrans)
-            Call UpdateAddData(parTrans)
+            ' Both steps run in this method's transaction, the caller's or its own, and a failure
+            ' in either rethrows here.
+            Call UpdateDeleteData(dbTrans)
+            Call UpdateAddData(dbTrans)
 
             If parTrans Is Nothing Then dbTrans.Commit()
 

@@ -18,15 +18,13 @@ Namespace Global.ToolsFun
         End Sub
 
         ''' <summary>
-        ''' The first column of the first row of parSql, run on parConn in parTrans; parDefault when
-        ''' there is no row or the value is NULL.
+        ''' The first column of the first row of parSql, run on parConn in parTrans, else on a
+        ''' connection of its own; parDefault when there is no row or the value is NULL.
         ''' </summary>
         Public Shared Function GetDbVal(ByVal parSql As String, Optional ByVal parDefault As Object = Nothing, Optional ByVal parConn As SqlConnection = Nothing, Optional ByVal parTrans As SqlTransaction = Nothing) As Object
-            Using objCmd As New SqlCommand(parSql, parConn, parTrans)
-                Dim objVal As Object = objCmd.ExecuteScalar()
-                If objVal Is Nothing OrElse IsDBNull(objVal) Then Return parDefault
-                Return objVal
-            End Using
+            Dim objVal As Object = DB.DbRun.GetVal(parSql, Nothing, parConn, parTrans)
+            If objVal Is Nothing OrElse IsDBNull(objVal) Then Return parDefault
+            Return objVal
         End Function
 
     End Class

@@ -40,6 +40,22 @@ Public Class CheckTests
     End Sub
 
     <Fact>
+    Public Sub BudgetCheckTakesEachLinesOutlayYear()
+        ' Voucher 13's first line is under 2025's outlays, whose level 1 holds 02 alone; its second
+        ' line's 047501 falls under 2026's 04.
+        Stored.Rows("INSERT INTO actMain VALUES (2026, 13, 'W013', NULL, NULL, 'D01', 'D01'); " &
+                    "INSERT INTO codOutlay VALUES (2025, '02', '業務費', 1, NULL); " &
+                    "INSERT INTO actVisa (acmYear, acmNo, acvNo, acvPlanCode, acvOutlayYear, acvOutlayCode, acvBgtSourceCode, acvAccKind, acvMoney, acvBgtDepCode) " &
+                    "VALUES (2026, 13, 1, 'P001', 2025, '020301', '10', '1', 10, 'D01'), (2026, 13, 2, 'P001', 2026, '047501', '10', '1', 20, 'D01')")
+        Dim b As Browser = Browser.Open(13)
+        b.Click("BtnEdit")
+        b.SetField(Browser.Row(1, "TBdgAcvMoney"), "30").Click("BtnSave")
+
+        Assert.Equal("", b.Alerts())
+        Assert.Equal({"1|10.00", "2|30.00"}, Stored.Lines(13))
+    End Sub
+
+    <Fact>
     Public Sub OverBudgetSaveFlag1ShowsTheMessageAndStores()
         Dim b As Browser = Browser.Open(12, , , "/alt")
         b.Click("BtnAdd")

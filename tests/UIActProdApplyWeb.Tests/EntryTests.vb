@@ -84,6 +84,19 @@ Public Class EntryTests
     End Sub
 
     <Fact>
+    Public Sub AddRowWorksWithoutBudgetSources()
+        Stored.Rows("CREATE TABLE keptBgtSource AS SELECT * FROM codBgtSource; DELETE FROM codBgtSource")
+        Try
+            Dim b As Browser = Browser.Open(5)
+            b.Click("BtnAdd")
+            b.Click("UCVisa$BtnAddRow")
+            Assert.Equal(2, b.LineCount())
+        Finally
+            Stored.Rows("INSERT INTO codBgtSource SELECT * FROM keptBgtSource; DROP TABLE keptBgtSource")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SaveStoresTheNewLinesAndShowsThem()
         Dim b As Browser = Browser.Open(2, , "D02")
         b.Click("BtnAdd")
