@@ -1292,7 +1292,7 @@ Partial Public Class UCActVisa
                     ' Without a caller's transaction, GetDbVal reads on a connection of its own.
                     ' Single quotes in strWordNum are doubled so the value stays inside the SQL
                     ' literal.
-                    Dim intAcvNoMax As Integer = ToolsFun.MsDbFun.GetDbVal(strSql, , If(parTrans Is Nothing, Nothing, parTrans.Connection), parTrans)
+                    Dim intAcvNoMax As Integer = ToolsFun.MsDbFun.GetDbVal(strSql, , , parTrans)
 
                     For i As Integer = 0 To objGrid2VisaDT.Rows.Count - 1
                         ' This renumbers every line so acvNo continues after the highest acvNo
