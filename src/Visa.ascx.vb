@@ -475,7 +475,7 @@ Partial Public Class UCActVisa
                     Dim strAcvNo As String
                     ' This tooltip is the only place SaveGrid2Data finds the row's acvNo.
                     If Not CType(.Items(i).FindControl("LBdgAcvNo"), Label) Is Nothing Then
-                        strAcvNo = CType(objGrid2VisaDT.Rows(i).Item("acmYear") & ":" & objGrid2VisaDT.Rows(i).Item("acmNo") & ":" & objGrid2VisaDT.Rows(i).Item("acvNo"), String)
+                        strAcvNo = objGrid2VisaDT.Rows(i).Item("acmYear") & ":" & objGrid2VisaDT.Rows(i).Item("acmNo") & ":" & objGrid2VisaDT.Rows(i).Item("acvNo")
                         CType(.Items(i).FindControl("LBdgAcvNo"), Label).ToolTip = strAcvNo
                     End If
 
@@ -484,8 +484,8 @@ Partial Public Class UCActVisa
                     If Not objCBNextYearFlag Is Nothing Then
                         objCBNextYearFlag.Enabled = bolEdit
                         ' An empty flag or "0" shows unchecked; any other value shows checked.
-                        objCBNextYearFlag.Checked = IIf(CBool(objGrid2VisaDT.Rows(i).Item("acvNextYearFlag") & _
-                            "" = "" OrElse objGrid2VisaDT.Rows(i).Item("acvNextYearFlag") & "" = "0"), False, True)
+                        objCBNextYearFlag.Checked = IIf(objGrid2VisaDT.Rows(i).Item("acvNextYearFlag") & _
+                            "" = "" OrElse objGrid2VisaDT.Rows(i).Item("acvNextYearFlag") & "" = "0", False, True)
                         objCBNextYearFlag.Visible = bolCtrlShowNextYearFlag
                     End If
 
@@ -1579,7 +1579,7 @@ Partial Public Class UCActVisa
                                 ' The outlay code is reduced to its level-1 code before the budget
                                 ' check. The year used is the one taken from the row, or
                                 ' intCtrlDefYear when no year was found.
-                                strOulCode = DB.LSBAct.DAT.CheckBudget.GetLevel1OulCode(IIf(Val(int_acmYear) = 0, intCtrlDefYear, int_acmYear), strOulCode)
+                                strOulCode = DB.LSBAct.DAT.CheckBudget.GetLevel1OulCode(IIf(int_acmYear = 0, intCtrlDefYear, int_acmYear), strOulCode)
                             End If
 
                             If strBgtSourceCode <> "" Then
@@ -1609,12 +1609,12 @@ Partial Public Class UCActVisa
                             ' existing entry, so rows that share a key are checked against the
                             ' budget as one total. For example, two rows with the same key and
                             ' amounts 1,000 and 2,500 give a single entry of 3,500.
-                            objCheckByBgt.Add(tmpCheckByBgt, CDbl(Val(Replace(CType(.Items(i).FindControl("TBdgAcvMoney"), TextBox).Text, ",", ""))))
+                            objCheckByBgt.Add(tmpCheckByBgt, Val(Replace(CType(.Items(i).FindControl("TBdgAcvMoney"), TextBox).Text, ",", "")))
                         Catch ex As Exception
                             ' This handles the duplicate-key case from the Add above. It adds the
                             ' row's amount to the total already stored under the same key. Commas
                             ' are stripped before Val, so "2,500" counts as 2500.
-                            objCheckByBgt.SetByIndex(objCheckByBgt.IndexOfKey(tmpCheckByBgt), objCheckByBgt.GetByIndex(objCheckByBgt.IndexOfKey(tmpCheckByBgt)) + CDbl(Val(Replace(CType(.Items(i).FindControl("TBdgAcvMoney"), TextBox).Text, ",", ""))))
+                            objCheckByBgt.SetByIndex(objCheckByBgt.IndexOfKey(tmpCheckByBgt), objCheckByBgt.GetByIndex(objCheckByBgt.IndexOfKey(tmpCheckByBgt)) + Val(Replace(CType(.Items(i).FindControl("TBdgAcvMoney"), TextBox).Text, ",", "")))
 
                         End Try
                     End If
