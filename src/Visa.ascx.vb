@@ -415,10 +415,7 @@ Partial Public Class UCActVisa
                     objDT = DB.BasicData.DAT.BasicDataDT.GetAccKindDT
 
                     objFundDT = DB.BasicData.DAT.BasicDataDT.GetBgtSourceDT(, , , , 1)
-                    Dim objSQLCommand As SqlCommand = Nothing
-                    Dim objSQLConn As SqlConnection = Nothing
-                    Dim objSQLTrans As SqlTransaction = Nothing
-                    objPlanCateDT = DB.BaseSql.DAT.codPlanCategory.GetSelectData(, , , , , objSQLCommand, objSQLConn, objSQLTrans)
+                    objPlanCateDT = DB.BaseSql.DAT.codPlanCategory.GetSelectData()
                     ' In this list, only modify flag "2" or the other-department box loads all
                     ' departments.
                     If strCtrlModFlag & "" = "2" OrElse CBOtherBgtDep.Checked Then
@@ -440,7 +437,7 @@ Partial Public Class UCActVisa
                     ' year.
                     If strDepCode <> Nothing Then
                         If objPlanSL("PlanDT_" & strDepCode & "_" & intDepPlanOutlayYear) Is Nothing Then
-                            objPlanDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanDT(, intCtrlDefYear, strDepCode, , strDepStopDate, , ":", False, 1 & "", " A.plnCategory Like '%_2'")
+                            objPlanDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanDT(, intCtrlDefYear, strDepCode, , strDepStopDate, , ":", False, "1", " A.plnCategory Like '%_2'")
                             objPlanSL("PlanDT_" & strDepCode & "_" & intDepPlanOutlayYear) = objPlanDT
                         Else
                             objPlanDT = CType(objPlanSL("PlanDT_" & strDepCode & "_" & intDepPlanOutlayYear), DataTable)
@@ -700,9 +697,9 @@ Partial Public Class UCActVisa
                                 ' is still fetched but no longer stored, so at most 11 entries are
                                 ' kept.
                                 If objPlanSL.Count > 10 Then
-                                    objPlanDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanDT(, intCtrlDefYear, strDepCode, , strDepStopDate, , ":", False, 1 & "", " A.plnCategory Like '%_2'", , , True)
+                                    objPlanDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanDT(, intCtrlDefYear, strDepCode, , strDepStopDate, , ":", False, "1", " A.plnCategory Like '%_2'", , , True)
                                 Else
-                                    objPlanDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanDT(, intCtrlDefYear, strDepCode, , strDepStopDate, , ":", False, 1 & "", " A.plnCategory Like '%_2'", , , True)
+                                    objPlanDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanDT(, intCtrlDefYear, strDepCode, , strDepStopDate, , ":", False, "1", " A.plnCategory Like '%_2'", , , True)
                                     objPlanSL("PlanDT_" & strDepCode & " _" & intDepPlanOutlayYear) = objPlanDT
                                 End If
                             Else
@@ -796,10 +793,10 @@ Partial Public Class UCActVisa
                             ' for this row only and not cached.
                             If objOulSL("OutlayDT_" & strPlanCode & "_" & strDepCode & "_" & intDepPlanOutlayYear) Is Nothing Then
                                 If objOulSL.Count > 10 Then
-                                    objOulDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", intPlanYear, strDepCode, strPlanCode, , strDepStopDate, , ":", False, 1 & "", strOtherTermsS)
+                                    objOulDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", intPlanYear, strDepCode, strPlanCode, , strDepStopDate, , ":", False, "1", strOtherTermsS)
                                     ToolsFun.WebDDListFun.SetItems(objDDL, objOulDT, "......", , , True)
                                 Else
-                                    objOulSL("OutlayDT_" & strPlanCode & "_" & strDepCode & "_" & intDepPlanOutlayYear) = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", intPlanYear, strDepCode, strPlanCode, , strDepStopDate, , ":", False, 1 & "", strOtherTermsS)
+                                    objOulSL("OutlayDT_" & strPlanCode & "_" & strDepCode & "_" & intDepPlanOutlayYear) = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", intPlanYear, strDepCode, strPlanCode, , strDepStopDate, , ":", False, "1", strOtherTermsS)
                                     ToolsFun.WebDDListFun.SetItems(objDDL, objOulSL("OutlayDT_" & strPlanCode & "_" & strDepCode & "_" & intDepPlanOutlayYear), "......", , , True)
                                 End If
                             Else
@@ -1540,9 +1537,6 @@ Partial Public Class UCActVisa
                                     ' overwrite it.
                                     If int_acmYear = 0 Then int_acmYear = CInt(strOulCode.Split(":")(0))
                                     strOulCode = strOulCode.Split(":")(1)
-                                Else
-                                    strOulCode = strOulCode
-
                                 End If
                             End If
 
@@ -1587,10 +1581,7 @@ Partial Public Class UCActVisa
                                 ' integer. That count is stored as acvBgtSourCnt, and every other
                                 ' source stores 0.
                                 If strBgtSourceCode = "30" Then
-                                    Dim tmpBgtSourceCount As String
-
-                                    tmpBgtSourceCount = MyWebTools.ObjCtrlTool.GetCtrlVal(.Items.Item(i), "TBAcvBgtSourCnt").ToString
-                                    If ToolsFun.StrFun.atoi(tmpBgtSourceCount) = 0 Then
+                                    If ToolsFun.StrFun.atoi(MyWebTools.ObjCtrlTool.GetCtrlVal(.Items.Item(i), "TBAcvBgtSourCnt").ToString) = 0 Then
                                         If strResult <> "" Then strResult &= vbCrLf
                                         intErrNo = intErrNo + 1
                                         strResult &= intErrNo & "預算來源為第二預備金，次數必填且不為0。" & vbCrLf
