@@ -455,16 +455,16 @@ Partial Public Class UCActVisa
                     intAcmMarkMonth = 0
                     intAcmMarkYear = 0
                 Else
-                    Dim arrCAL As String()
+                    Dim arrAcmMarkDate As String()
                     ' The mark date is split on "/": part 0 is the year and part 1 is the month.
                     ' With fewer than two parts, both become 0. Non-numeric parts make CInt throw.
-                    arrCAL = strAcmMarkDate.Split("/")
-                    If UBound(arrCAL) < 1 Then
+                    arrAcmMarkDate = strAcmMarkDate.Split("/")
+                    If UBound(arrAcmMarkDate) < 1 Then
                         intAcmMarkMonth = 0
                         intAcmMarkYear = 0
                     Else
-                        intAcmMarkYear = CInt(arrCAL(0))
-                        intAcmMarkMonth = CInt(arrCAL(1))
+                        intAcmMarkYear = CInt(arrAcmMarkDate(0))
+                        intAcmMarkMonth = CInt(arrAcmMarkDate(1))
                     End If
                 End If
 
@@ -912,29 +912,29 @@ Partial Public Class UCActVisa
     Public Sub SaveGrid2Data()
         'Cmd 1.Session,2.CommandArgument
         Dim i As Integer
-        Dim strCAL As String
+        Dim strAcmMarkDate As String
 
         ' Clear removes every row but keeps the columns. The table is then rebuilt only from grid
         ' rows whose delete box is unchecked, so ticking CBdgDel removes a line here, before
         ' anything reaches the database.
         objGrid2VisaDT.Clear()
 
-        RaiseEvent GetAcmMarkDate(strCAL)
+        RaiseEvent GetAcmMarkDate(strAcmMarkDate)
         Dim intAcmMarkMonth As Integer
         Dim intAcmMarkYear As Integer
 
-        If strCAL & "" = "" Then
+        If strAcmMarkDate & "" = "" Then
             intAcmMarkMonth = 0
             intAcmMarkYear = 0
         Else
-            Dim arrCAL As String()
-            arrCAL = strCAL.Split("/")
-            If UBound(arrCAL) < 1 Then
+            Dim arrAcmMarkDate As String()
+            arrAcmMarkDate = strAcmMarkDate.Split("/")
+            If UBound(arrAcmMarkDate) < 1 Then
                 intAcmMarkMonth = 0
                 intAcmMarkYear = 0
             Else
-                intAcmMarkYear = CInt(arrCAL(0))
-                intAcmMarkMonth = CInt(arrCAL(1))
+                intAcmMarkYear = CInt(arrAcmMarkDate(0))
+                intAcmMarkMonth = CInt(arrAcmMarkDate(1))
             End If
         End If
 
@@ -1414,19 +1414,19 @@ Partial Public Class UCActVisa
         Dim strResultByBgt As String = ""
         Dim strResultByBgtAmount As String = ""
         Dim objCheckByBgt As New SortedList
-        Dim tmpCheckByBgt As String
+        Dim strCheckByBgtKey As String
 
         Dim i As Integer
         Dim objDDL As DropDownList
         Dim objHTexBox As HtmlControls.HtmlInputHidden
         Dim objTexBox As TextBox
-        Dim strCAL As String = ""
+        Dim strAcmMarkDate As String = ""
 
         RaiseEvent GetAcmWordNum()
-        RaiseEvent GetAcmMarkDate(strCAL)
+        RaiseEvent GetAcmMarkDate(strAcmMarkDate)
 
         Dim strSaveEmptyOulFlag As String = System.Configuration.ConfigurationManager.AppSettings("SaveEmptyOulFlag")
-        Dim bolMyTrans As Boolean = False
+        Dim bolMyConn As Boolean = False
         Dim objCn As SqlConnection
 
         ' Without a caller transaction, a connection is opened here. It is closed further down
@@ -1434,7 +1434,7 @@ Partial Public Class UCActVisa
         If parTrans Is Nothing Then
             objCn = ToolsFun.MsDbFun.NewConn
             objCn.Open()
-            bolMyTrans = True
+            bolMyConn = True
         Else
             objCn = parTrans.Connection
         End If
@@ -1518,7 +1518,7 @@ Partial Public Class UCActVisa
                         Dim strBgtSourceCode As String = ""
                         Dim strAccKindCode As String = ""
                         Dim strDepCode As String
-                        Dim int_acmYear As Integer = 0
+                        Dim intOutlayYear As Integer = 0
 
                         Try
                             objDDL = CType(DataGrid2.Items(i).FindControl("DDLdgOul"), DropDownList)
@@ -1535,7 +1535,7 @@ Partial Public Class UCActVisa
                                     ' The year comes from the first "year:code" value found,
                                     ' checking outlay first and then plan. Later values do not
                                     ' overwrite it.
-                                    If int_acmYear = 0 Then int_acmYear = CInt(strOulCode.Split(":")(0))
+                                    If intOutlayYear = 0 Then intOutlayYear = CInt(strOulCode.Split(":")(0))
                                     strOulCode = strOulCode.Split(":")(1)
                                 End If
                             End If
@@ -1544,7 +1544,7 @@ Partial Public Class UCActVisa
                             If Not objDDL Is Nothing Then
                                 strPlanCode = objDDL.SelectedValue
                                 If strPlanCode.IndexOf(":") > 0 Then
-                                    If int_acmYear = 0 Then int_acmYear = CInt(strPlanCode.Split(":")(0))
+                                    If intOutlayYear = 0 Then intOutlayYear = CInt(strPlanCode.Split(":")(0))
                                     strPlanCode = strPlanCode.Split(":")(1)
                                 End If
                             Else
@@ -1573,7 +1573,7 @@ Partial Public Class UCActVisa
                                 ' The outlay code is reduced to its level-1 code before the budget
                                 ' check. The year used is the one taken from the row, or
                                 ' intCtrlDefYear when no year was found.
-                                strOulCode = DB.LSBAct.DAT.CheckBudget.GetLevel1OulCode(IIf(int_acmYear = 0, intCtrlDefYear, int_acmYear), strOulCode)
+                                strOulCode = DB.LSBAct.DAT.CheckBudget.GetLevel1OulCode(IIf(intOutlayYear = 0, intCtrlDefYear, intOutlayYear), strOulCode)
                             End If
 
                             If strBgtSourceCode <> "" Then
@@ -1594,18 +1594,18 @@ Partial Public Class UCActVisa
                             ' kind;department, for example "P;O;;S;K;D". strPlanCateCode is never
                             ' assigned in this loop, so the category slot is always empty. Rows
                             ' that differ only in plan category therefore share a key.
-                            tmpCheckByBgt = strPlanCode & ";" & strOulCode & ";" & strPlanCateCode & ";" & strBgtSourceCode & ";" & strAccKindCode & ";" & strDepCode
+                            strCheckByBgtKey = strPlanCode & ";" & strOulCode & ";" & strPlanCateCode & ";" & strBgtSourceCode & ";" & strAccKindCode & ";" & strDepCode
                             ' SortedList.Add throws an ArgumentException when the key is already
                             ' present. The Catch below relies on this to add the amount to the
                             ' existing entry, so rows that share a key are checked against the
                             ' budget as one total. For example, two rows with the same key and
                             ' amounts 1,000 and 2,500 give a single entry of 3,500.
-                            objCheckByBgt.Add(tmpCheckByBgt, Val(Replace(CType(.Items(i).FindControl("TBdgAcvMoney"), TextBox).Text, ",", "")))
+                            objCheckByBgt.Add(strCheckByBgtKey, Val(Replace(CType(.Items(i).FindControl("TBdgAcvMoney"), TextBox).Text, ",", "")))
                         Catch ex As Exception
                             ' This handles the duplicate-key case from the Add above. It adds the
                             ' row's amount to the total already stored under the same key. Commas
                             ' are stripped before Val, so "2,500" counts as 2500.
-                            objCheckByBgt.SetByIndex(objCheckByBgt.IndexOfKey(tmpCheckByBgt), objCheckByBgt.GetByIndex(objCheckByBgt.IndexOfKey(tmpCheckByBgt)) + Val(Replace(CType(.Items(i).FindControl("TBdgAcvMoney"), TextBox).Text, ",", "")))
+                            objCheckByBgt.SetByIndex(objCheckByBgt.IndexOfKey(strCheckByBgtKey), objCheckByBgt.GetByIndex(objCheckByBgt.IndexOfKey(strCheckByBgtKey)) + Val(Replace(CType(.Items(i).FindControl("TBdgAcvMoney"), TextBox).Text, ",", "")))
 
                         End Try
                     End If
@@ -1632,7 +1632,7 @@ Partial Public Class UCActVisa
 
             End If
 
-            If bolMyTrans Then ToolsFun.MsDbFun.CloseConn(objCn)
+            If bolMyConn Then ToolsFun.MsDbFun.CloseConn(objCn)
 
 
             ' When OverBudgetSaveFlag is "1", an over-budget result is only shown as a message and
