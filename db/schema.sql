@@ -35,29 +35,9 @@ CREATE TABLE actVisa (
     PRIMARY KEY (acmYear, acmNo, acvNo)
 );
 
-CREATE TABLE actVisaMore (
-    acmYear int NOT NULL,
-    acmNo int NOT NULL,
-    acvNo int NOT NULL,
-    acvBgtYear int,
-    acvBgtMonth int,
-    acvPlanCode varchar(20),
-    acvOutlayYear int,
-    acvOutlayCode varchar(20),
-    acvBgtSourceCode varchar(10),
-    acvAccKind varchar(10),
-    acvBizCode varchar(20),
-    acvPrePayFlag varchar(1),
-    acvMoney decimal(18,2),
-    acvMemo varchar(200),
-    inspect varchar(1),
-    acvNextYearFlag varchar(1),
-    acvBgtDepCode varchar(10),
-    acvPlanCateCode varchar(10),
-    acvCostKind varchar(10),
-    acvBgtSourCnt int,
-    PRIMARY KEY (acmYear, acmNo, acvNo)
-);
+-- The next-year lines keep the same columns, so that the two tables read as one (UNION ALL).
+SELECT * INTO actVisaMore FROM actVisa WHERE 1 = 0;
+ALTER TABLE actVisaMore ADD PRIMARY KEY (acmYear, acmNo, acvNo);
 
 CREATE TABLE codDep (
     depCode varchar(10) PRIMARY KEY,
